@@ -81,7 +81,8 @@ Namespace GTA
                 If entry.StartsWith("[") AndAlso entry.EndsWith("]") Then
                     category = entry.Substring(1, entry.Length - 2)
                 ElseIf entry.Contains("=") Then
-                    SetValue(entry.Substring(0, entry.IndexOf("=")).Trim(), category, entry.Substring(entry.IndexOf("=") + 1).Trim())
+                    Dim parts() As String = entry.Split({"="c}, 2)
+                    SetValue(parts(0).Trim(), category, parts(1).Trim())
                 End If
             Next
         End Sub

@@ -39,9 +39,8 @@ Module Host
             If DateTime.Now < Game.MessageUntil Then Console.WriteLine("message: " & Game.Message)
             Console.WriteLine("vehicle: " & If(player.CurrentVehicle Is Nothing, "none", player.CurrentVehicle.Name))
             For Each o As GTA.Object In World.Objects
-                Console.WriteLine("object: {0} attached to {1} at {2}, {3}, {4}, collision {5}", o.Model,
-                                  If(o.AttachedTo Is Nothing, "none", o.AttachedTo.Name), o.Offset.X.ToString(CultureInfo.InvariantCulture),
-                                  o.Offset.Y.ToString(CultureInfo.InvariantCulture), o.Offset.Z.ToString(CultureInfo.InvariantCulture), If(o.Collision, "on", "off"))
+                Console.WriteLine(String.Format(CultureInfo.InvariantCulture, "object: {0} attached to {1} at {2}, {3}, {4}, collision {5}", o.Model,
+                                  If(o.AttachedTo Is Nothing, "none", o.AttachedTo.Name), o.Offset.X, o.Offset.Y, o.Offset.Z, If(o.Collision, "on", "off")))
             Next
             line = Console.ReadLine()
         Loop
