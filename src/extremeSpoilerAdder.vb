@@ -53,9 +53,8 @@ Public Class extremeSpoilerAdder
     ''' its default is written.
     ''' </summary>
     Sub New()
-        ' Tick fires every 10 ms, and each held move key applies its step once per tick per
-        ' non-matching line. With the default step of 0.001 and one such line, holding a key gives
-        ' up to 0.1 units per second.
+        ' Tick fires every 10 ms, and each held move key applies its step once per tick. With the
+        ' default step of 0.001, holding a key gives up to 0.1 units per second.
         Interval = 10
         Dim vReturn As String = Settings.GetValueString("Version", "Solnevia spoiler tunning V1.0", "")
         If vReturn = "" Then
@@ -475,10 +474,16 @@ Public Class extremeSpoilerAdder
 
             If e.Key = SaveSatingsKey AndAlso Exists(Player.Character.CurrentVehicle) AndAlso Exists(o) Then
 
-                ' Stores the current offset under a key built from the vehicle name, as
-                ' name,x,y,z. x is always 0 here because no key moves it.
-                Settings.SetValue("For " & Player.Character.CurrentVehicle.Name.ToString & ">>>", "" _
-                          & Player.Character.CurrentVehicle.Name.ToString & "," & xAttach.ToString & "," & yAttach.ToString & "," & zAttach.ToString)
+                ' Writes the current offset to spoilerpos.ini as the line name,x,y,z with a decimal
+                ' point, in place of any line for this vehicle, so general_tick pins it there. No
+                ' key moves x, so it is 0 unless a pin set it.
+                Dim posFile As String = Application.StartupPath & "\scripts\spoilerpos.ini"
+                Dim positions As New List(Of String)
+                If File.Exists(posFile) Then positions.AddRange(File.ReadAllLines(posFile))
+                positions.RemoveAll(Function(line) line.Split(",")(0) = Player.Character.CurrentVehicle.Name.ToString)
+                positions.Add(Player.Character.CurrentVehicle.Name.ToString & "," & xAttach.ToString(CultureInfo.InvariantCulture) & "," _
+                          & yAttach.ToString(CultureInfo.InvariantCulture) & "," & zAttach.ToString(CultureInfo.InvariantCulture))
+                File.WriteAllLines(posFile, positions)
 
                 Settings.Save()
                 msg("Settings saved", 5000)
@@ -678,8 +683,13 @@ Public Class extremeSpoilerAdder
             ' Same save as under the coupe menu; only the on-screen message differs.
             If e.Key = SaveSatingsKey AndAlso Exists(Player.Character.CurrentVehicle) AndAlso Exists(o) Then
 
-                Settings.SetValue("For " & Player.Character.CurrentVehicle.Name.ToString & ">>>", "" _
-                          & Player.Character.CurrentVehicle.Name.ToString & "," & xAttach.ToString & "," & yAttach.ToString & "," & zAttach.ToString)
+                Dim posFile As String = Application.StartupPath & "\scripts\spoilerpos.ini"
+                Dim positions As New List(Of String)
+                If File.Exists(posFile) Then positions.AddRange(File.ReadAllLines(posFile))
+                positions.RemoveAll(Function(line) line.Split(",")(0) = Player.Character.CurrentVehicle.Name.ToString)
+                positions.Add(Player.Character.CurrentVehicle.Name.ToString & "," & xAttach.ToString(CultureInfo.InvariantCulture) & "," _
+                          & yAttach.ToString(CultureInfo.InvariantCulture) & "," & zAttach.ToString(CultureInfo.InvariantCulture))
+                File.WriteAllLines(posFile, positions)
 
                 Settings.Save()
                 msg("Settings saved for HackBack", 5000)
@@ -692,7 +702,7 @@ Public Class extremeSpoilerAdder
     Dim myVeh As Vehicle
     ''' <summary>
     ''' Offsets of the spoiler from veh. They are reset to zero on every spawn and changed only by
-    ''' the y and z move keys in general_tick.
+    ''' a pin and the y and z move keys in general_tick.
     ''' </summary>
     Public xAttach As Double = 0
     Public yAttach As Double = 0
@@ -705,8 +715,8 @@ Public Class extremeSpoilerAdder
 
     End Sub
     ''' <summary>
-    ''' Runs every Interval. Exceptions below are swallowed, so a failure only skips the rest of
-    ''' that tick.
+    ''' Runs every Interval. A failure only skips the rest of that tick; one reading spoilerpos.ini
+    ''' is shown on screen, the others are swallowed.
     ''' </summary>
     Private Sub general_tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Tick
         If Exists(Player.Character.isInVehicle) Then
@@ -734,64 +744,67 @@ Public Class extremeSpoilerAdder
             Try
 
 
-                ' spoilerpos.ini is read from disk on every tick while a spoiler exists. Each line
-                ' is taken as name,x,y,z, and a line whose first field equals the current
-                ' vehicle's name pins the spoiler at that offset. If the file is missing or
-                ' unreadable, the exception is swallowed and none of the move keys below have any
-                ' effect.
-                For Each line As String In System.IO.File.ReadAllLines(Application.StartupPath & "\scripts\spoilerpos.ini")
+                ' spoilerpos.ini is read from disk on every tick while a spoiler exists; a missing file
+                ' holds no lines. Each line is taken as name,x,y,z, and a line whose first field equals
+                ' the current vehicle's name pins the spoiler at that offset, which a save then writes
+                ' back. If the file can't be read, the error is shown on screen.
+                Dim posFile As String = Application.StartupPath & "\scripts\spoilerpos.ini"
+                Dim pinned As Boolean = False
+                For Each line As String In If(File.Exists(posFile), File.ReadAllLines(posFile), New String() {})
                     Dim myInfo = line
                     Dim info() = myInfo.Split(",")
 
                     If info(0) = Player.Character.CurrentVehicle.Name.ToString Then
                         If Player.Character.CurrentVehicle.Name.ToString = info(0) Then
 
-                            ' The three text fields are converted to numbers implicitly. A
+                            ' The three fields are read with a decimal point, whatever the culture. A
                             ' matching line with fewer than four fields or a non-numeric field
                             ' throws, and the Catch below swallows it, which ends this tick's loop
                             ' early.
-                            o.AttachToVehicle(veh, New Vector3(info(1), info(2), info(3)), New Vector3(0.0, 0.0, 0.0))
+                            xAttach = Double.Parse(info(1), CultureInfo.InvariantCulture)
+                            yAttach = Double.Parse(info(2), CultureInfo.InvariantCulture)
+                            zAttach = Double.Parse(info(3), CultureInfo.InvariantCulture)
+                            o.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
+                            pinned = True
                         End If
-
-                    Else
-
-                        ' This branch runs once for every line that does not match the vehicle, so
-                        ' a held key moves the spoiler once per such line per tick. With the
-                        ' default step of 0.001 and three non-matching lines, one tick moves it
-                        ' 0.003. An empty file moves it not at all.
-                        If Game.isKeyPressed(SpoilerMoveUpKey) Then
-                            ' The world position is nudged, and then the spoiler is re-attached at
-                            ' the updated offset. yAttach and zAttach are what get saved. X is
-                            ' passed as 0, and no key changes xAttach.
-                            o.Position += New Vector3(0.0, 0.0, spoiler_zmovements)
-                            zAttach += spoiler_zmovements
-                            o.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                        End If
-
-                        ' Holding up and down together cancels out, because the same step is added
-                        ' and then subtracted in one pass.
-                        If Game.isKeyPressed(SpoilerMoveDownKey) Then
-                            o.Position += New Vector3(0.0, 0.0, -spoiler_zmovements)
-                            zAttach -= spoiler_zmovements
-                            o.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                        End If
-
-                        If Game.isKeyPressed(SpoilerMoveForwardKey) Then
-                            o.Position += New Vector3(0.0, spoiler_ymovements, 0.0)
-                            yAttach += spoiler_ymovements
-                            o.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                        End If
-
-                        If Game.isKeyPressed(SpoilerMoveBackKey) Then
-                            o.Position += New Vector3(0.0, -spoiler_ymovements, 0.0)
-                            yAttach -= spoiler_ymovements
-                            o.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                        End If
-
 
                     End If
 
                 Next line
+
+                ' When no line names the vehicle, each held move key moves the spoiler once per tick.
+                If Not pinned Then
+                    If Game.isKeyPressed(SpoilerMoveUpKey) Then
+                        ' The world position is nudged, and then the spoiler is re-attached at
+                        ' the updated offset. yAttach and zAttach are what get saved. X is
+                        ' passed as 0, and no key changes xAttach.
+                        o.Position += New Vector3(0.0, 0.0, spoiler_zmovements)
+                        zAttach += spoiler_zmovements
+                        o.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                    End If
+
+                    ' Holding up and down together cancels out, because the same step is added
+                    ' and then subtracted in one pass.
+                    If Game.isKeyPressed(SpoilerMoveDownKey) Then
+                        o.Position += New Vector3(0.0, 0.0, -spoiler_zmovements)
+                        zAttach -= spoiler_zmovements
+                        o.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                    End If
+
+                    If Game.isKeyPressed(SpoilerMoveForwardKey) Then
+                        o.Position += New Vector3(0.0, spoiler_ymovements, 0.0)
+                        yAttach += spoiler_ymovements
+                        o.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                    End If
+
+                    If Game.isKeyPressed(SpoilerMoveBackKey) Then
+                        o.Position += New Vector3(0.0, -spoiler_ymovements, 0.0)
+                        yAttach -= spoiler_ymovements
+                        o.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                    End If
+                End If
+            Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                msg(ex.Message, 5000)
             Catch ex As Exception
 
             End Try

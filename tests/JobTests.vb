@@ -6,6 +6,8 @@ Public Class JobTests
 
     Private ReadOnly built As String = AppDomain.CurrentDomain.BaseDirectory
     Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "spoiler-" & Guid.NewGuid().ToString("N"))
+    ''' <summary>The host's LANG, when a test sets one.</summary>
+    Private lang As String
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(folder, "scripts"))
@@ -31,6 +33,7 @@ Public Class JobTests
         Dim start As New ProcessStartInfo("mono", """" & Path.Combine(folder, "ScriptHost.exe") & """ """ & Path.Combine(folder, "extremeSpoilerAdder.dll") & """") With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         start.EnvironmentVariables("MONO_IOMAP") = "all"
+        If lang IsNot Nothing Then start.EnvironmentVariables("LANG") = lang
         Using host As Process = Process.Start(start)
             host.StandardInput.Write(String.Join(vbLf, commands) & vbLf)
             host.StandardInput.Close()
@@ -52,7 +55,7 @@ Public Class JobTests
         Dim screens = Run("enter Roadster", "F5", "F7", "D1", "hold NumPad9 1")
         Assert.DoesNotContain("Extreme Spoiler Adder V1", screens(1))
         Assert.Contains("Extreme Spoiler Adder V1", screens(2))
-        Assert.Contains("object: sp1 attached to Roadster at 0, 0, 0.03,", screens(4))
+        Assert.Contains("object: sp1 attached to Roadster at 0, 0, 0.01,", screens(4))
         Dim saved As String = IO.File.ReadAllText(SettingsFile)
         For Each entry As String In {"Version=1.0", "spoiler_zmovements=0.01", "spoiler_ymovements=0.001", "SaveSatingsKey=NumPad5", "MenuCoupeKey=F7",
                                      "MenuHatchBackKey=F6", "SpoilerDeleteKey=M", "SpoilerMoveUpKey=NumPad9", "SpoilerMoveDownKey=NumPad7",
@@ -92,17 +95,18 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Move_EachHeldKeyStepsOncePerTickPerLineNotNamingTheCar()
+    Public Sub Move_EachHeldKeyStepsOncePerTickWhateverTheOtherCarsLines()
         IO.File.WriteAllText(SpoilerPos, "CoupeA,0,-2.1,0.45" & vbLf & "HatchB,0,-1.8,0.6" & vbLf)
         Dim screens = Run("enter Roadster", "F5", "D1", "hold NumPad9 3", "hold NumPad7 1", "hold NumPad3 2", "hold NumPad1 1")
-        Assert.Equal({0, 0, 0.006}, Offset(screens(3)))
-        Assert.Equal({0, 0, 0.004}, Offset(screens(4)))
-        Assert.Equal({0, 0.004, 0.004}, Offset(screens(5)))
-        Assert.Equal({0, 0.002, 0.004}, Offset(screens(6)))
+        Assert.Equal({0, 0, 0.003}, Offset(screens(3)))
+        Assert.Equal({0, 0, 0.002}, Offset(screens(4)))
+        Assert.Equal({0, 0.002, 0.002}, Offset(screens(5)))
+        Assert.Equal({0, 0.001, 0.002}, Offset(screens(6)))
     End Sub
 
     <Fact>
-    Public Sub Pin_ALineNamingTheCarAttachesTheSpoilerAtItsOffset()
+    Public Sub Pin_ALineNamingTheCarAttachesTheSpoilerAtItsOffsetWhateverTheCulture()
+        lang = "de_DE.UTF-8"
         IO.File.WriteAllText(SpoilerPos, "Roadster,0.1,-1.5,0.4" & vbLf)
         Dim screens = Run("enter Roadster", "F5", "D2")
         Assert.Contains("object: sp2 attached to Roadster at 0.1, -1.5, 0.4,", screens(2))
@@ -117,11 +121,15 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Save_WritesTheOffsetForTheCarAndSaysSo()
+    Public Sub Save_WritesTheOffsetToSpoilerPosWhereTheNextRunPinsIt()
+        lang = "de_DE.UTF-8"
         Dim screens = Run("enter Roadster", "F5", "D1", "hold NumPad3 1", "NumPad5", "F6", "NumPad5")
         Assert.Contains("message: Settings saved" & Environment.NewLine, screens(4))
         Assert.Contains("message: Settings saved for HackBack", screens(6))
-        Assert.Contains("For Roadster>>>=Roadster,0,0.003", IO.File.ReadAllText(SettingsFile))
+        Assert.Equal({0, 0.001, 0}, Offset(Run("enter Roadster", "F5", "D2", "NumPad5")(3)))
+        Dim lines() As String = IO.File.ReadAllLines(SpoilerPos)
+        Assert.Equal(4, lines.Length)
+        Assert.StartsWith("Roadster,0,0.001", lines(3))
     End Sub
 
     <Fact>
@@ -139,13 +147,13 @@ Public Class JobTests
         Assert.DoesNotContain("object:", screens(1))
         Assert.DoesNotContain("message:", screens(3))
         Assert.DoesNotContain("object:", screens(6))
-        Assert.DoesNotContain(">>>", IO.File.ReadAllText(SettingsFile))
+        Assert.DoesNotContain("Roadster", IO.File.ReadAllText(SpoilerPos))
     End Sub
 
     <Fact>
-    Public Sub SpoilerPos_MissingOrABadMatchingLineOnlySkipsTheTick()
+    Public Sub SpoilerPos_MissingHoldsNoLinesAndABadMatchingLineOnlySkipsTheTick()
         IO.File.Delete(SpoilerPos)
-        Assert.Contains("at 0, 0, 0,", Run("enter Roadster", "F5", "D1", "hold NumPad9 2")(3))
+        Assert.Contains("at 0, 0, 0.002,", Run("enter Roadster", "F5", "D1", "hold NumPad9 2")(3))
         IO.File.WriteAllText(SpoilerPos, "Roadster,0.5" & vbLf & "Roadster,a,b,c" & vbLf)
         Dim screens = Run("enter Roadster", "F5", "D1", "D2")
         Assert.Contains("object: sp2 attached to Roadster at 0, 0, 0,", screens(3))
