@@ -227,6 +227,10 @@ Public Class extremeSpoilerAdder
     End Sub
 
     Dim veh As Vehicle
+    ''' <summary>
+    ''' Offsets saved per vehicle, one line name,x,y,z each: read on every tick, written by a save.
+    ''' </summary>
+    Dim posFile As String = Application.StartupPath & "\scripts\spoilerpos.ini"
     Dim xpos As Double
     Dim ypos As Double
     Dim zpos As Double
@@ -474,16 +478,7 @@ Public Class extremeSpoilerAdder
 
             If e.Key = SaveSatingsKey AndAlso Exists(Player.Character.CurrentVehicle) AndAlso Exists(o) Then
 
-                ' Writes the current offset to spoilerpos.ini as the line name,x,y,z with a decimal
-                ' point, in place of any line for this vehicle, so general_tick pins it there. No
-                ' key moves x, so it is 0 unless a pin set it.
-                Dim posFile As String = Application.StartupPath & "\scripts\spoilerpos.ini"
-                Dim positions As New List(Of String)
-                If File.Exists(posFile) Then positions.AddRange(File.ReadAllLines(posFile))
-                positions.RemoveAll(Function(line) line.Split(",")(0) = Player.Character.CurrentVehicle.Name.ToString)
-                positions.Add(Player.Character.CurrentVehicle.Name.ToString & "," & xAttach.ToString(CultureInfo.InvariantCulture) & "," _
-                          & yAttach.ToString(CultureInfo.InvariantCulture) & "," & zAttach.ToString(CultureInfo.InvariantCulture))
-                File.WriteAllLines(posFile, positions)
+                savePos()
 
                 Settings.Save()
                 msg("Settings saved", 5000)
@@ -683,13 +678,7 @@ Public Class extremeSpoilerAdder
             ' Same save as under the coupe menu; only the on-screen message differs.
             If e.Key = SaveSatingsKey AndAlso Exists(Player.Character.CurrentVehicle) AndAlso Exists(o) Then
 
-                Dim posFile As String = Application.StartupPath & "\scripts\spoilerpos.ini"
-                Dim positions As New List(Of String)
-                If File.Exists(posFile) Then positions.AddRange(File.ReadAllLines(posFile))
-                positions.RemoveAll(Function(line) line.Split(",")(0) = Player.Character.CurrentVehicle.Name.ToString)
-                positions.Add(Player.Character.CurrentVehicle.Name.ToString & "," & xAttach.ToString(CultureInfo.InvariantCulture) & "," _
-                          & yAttach.ToString(CultureInfo.InvariantCulture) & "," & zAttach.ToString(CultureInfo.InvariantCulture))
-                File.WriteAllLines(posFile, positions)
+                savePos()
 
                 Settings.Save()
                 msg("Settings saved for HackBack", 5000)
@@ -697,6 +686,20 @@ Public Class extremeSpoilerAdder
             End If
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Writes the current offset to spoilerpos.ini as the line name,x,y,z with a decimal point, in
+    ''' place of any line for this vehicle, so general_tick pins it there. No key moves x, so it is 0
+    ''' unless a pin set it.
+    ''' </summary>
+    Sub savePos()
+        Dim positions As New List(Of String)
+        If File.Exists(posFile) Then positions.AddRange(File.ReadAllLines(posFile))
+        positions.RemoveAll(Function(line) line.Split(",")(0) = Player.Character.CurrentVehicle.Name.ToString)
+        positions.Add(Player.Character.CurrentVehicle.Name.ToString & "," & xAttach.ToString(CultureInfo.InvariantCulture) & "," _
+                      & yAttach.ToString(CultureInfo.InvariantCulture) & "," & zAttach.ToString(CultureInfo.InvariantCulture))
+        File.WriteAllLines(posFile, positions)
     End Sub
 
     Dim myVeh As Vehicle
@@ -748,7 +751,6 @@ Public Class extremeSpoilerAdder
                 ' holds no lines. Each line is taken as name,x,y,z, and a line whose first field equals
                 ' the current vehicle's name pins the spoiler at that offset, which a save then writes
                 ' back. If the file can't be read, the error is shown on screen.
-                Dim posFile As String = Application.StartupPath & "\scripts\spoilerpos.ini"
                 Dim pinned As Boolean = False
                 For Each line As String In If(File.Exists(posFile), File.ReadAllLines(posFile), New String() {})
                     Dim myInfo = line
