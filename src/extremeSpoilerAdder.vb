@@ -14,7 +14,7 @@ Public Class extremeSpoilerAdder
     ''' <summary>
     ''' The single spoiler currently placed; each spawn replaces it.
     ''' </summary>
-    Public o As GTA.Object = Nothing
+    Public spoiler As GTA.Object = Nothing
     Dim spoiler_zmovements As Double
     Dim spoiler_ymovements As Double
     Dim spoiler_yrot As Double
@@ -280,9 +280,9 @@ Public Class extremeSpoilerAdder
         If (MenuOn = True) Then
             If e.Key = Spoiler1Key AndAlso Exists(Player.Character.CurrentVehicle) Then
                 ' Only one spoiler is kept. Any previous one is deleted before its replacement is
-                ' created, and o is then repointed.
-                If Exists(o) Then
-                    o.Delete()
+                ' created, and spoiler is then repointed.
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 ' Pauses this script for 100 ms between deleting the old spoiler and creating the
                 ' new one.
@@ -291,192 +291,192 @@ Public Class extremeSpoilerAdder
                 ' Spawned at the vehicle's position, facing the player's heading, without
                 ' collision, and then attached to veh.
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("sp1", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("sp1", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 ' Offsets restart at zero for each new model, so earlier nudges are lost and the
                 ' spoiler starts at the vehicle's origin.
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
 
 
             End If
 
             If e.Key = Spoiler2Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("sp2", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("sp2", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler3Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("sp3", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("sp3", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler4Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("sp4", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("sp4", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler5Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("sp5", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("sp5", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler6Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("sp6", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("sp6", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler7Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("sp7", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("sp7", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler8Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("sp8", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("sp8", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler9Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("sp9", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("sp9", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler10Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("sp10", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("sp10", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
-            ' After the delete, Exists(o) turns false, which also stops the nudging in
+            ' After the delete, Exists(spoiler) turns false, which also stops the nudging in
             ' general_tick.
-            If e.Key = SpoilerDeleteKey AndAlso Exists(Player.Character.CurrentVehicle) AndAlso Exists(o) Then
-                o.Delete()
+            If e.Key = SpoilerDeleteKey AndAlso Exists(Player.Character.CurrentVehicle) AndAlso Exists(spoiler) Then
+                spoiler.Delete()
             End If
 
-            If e.Key = SaveSatingsKey AndAlso Exists(Player.Character.CurrentVehicle) AndAlso Exists(o) Then
+            If e.Key = SaveSatingsKey AndAlso Exists(Player.Character.CurrentVehicle) AndAlso Exists(spoiler) Then
 
                 savePos()
 
@@ -488,195 +488,195 @@ Public Class extremeSpoilerAdder
 
         If (HMenuOn = True) Then
             If e.Key = Spoiler1Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("hsp1", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("hsp1", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler2Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("hsp2", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("hsp2", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler3Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("hsp3", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("hsp3", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler4Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("hsp4", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("hsp4", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler5Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("hsp5", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("hsp5", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler6Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("hsp6", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("hsp6", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler7Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("hsp7", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("hsp7", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler8Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("hsp8", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("hsp8", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler9Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("hsp9", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("hsp9", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
             If e.Key = Spoiler10Key AndAlso Exists(Player.Character.CurrentVehicle) Then
-                If Exists(o) Then
-                    o.Delete()
+                If Exists(spoiler) Then
+                    spoiler.Delete()
                 End If
                 Wait(100)
 
                 Dim Position2 As Vector3 = Player.Character.CurrentVehicle.Position
-                o = World.CreateObject("hsp10", Position2)
-                o.Collision = False
-                o.Heading = Player.Character.Heading
+                spoiler = World.CreateObject("hsp10", Position2)
+                spoiler.Collision = False
+                spoiler.Heading = Player.Character.Heading
 
 
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                o.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
-                o.NoLongerNeeded()
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.NoLongerNeeded()
             End If
 
-            If e.Key = SpoilerDeleteKey AndAlso Exists(Player.Character.CurrentVehicle) AndAlso Exists(o) Then
-                o.Delete()
+            If e.Key = SpoilerDeleteKey AndAlso Exists(Player.Character.CurrentVehicle) AndAlso Exists(spoiler) Then
+                spoiler.Delete()
             End If
 
             ' Same save as under the coupe menu; only the on-screen message differs.
-            If e.Key = SaveSatingsKey AndAlso Exists(Player.Character.CurrentVehicle) AndAlso Exists(o) Then
+            If e.Key = SaveSatingsKey AndAlso Exists(Player.Character.CurrentVehicle) AndAlso Exists(spoiler) Then
 
                 savePos()
 
@@ -743,7 +743,7 @@ Public Class extremeSpoilerAdder
 
         ' Nudging and pinning only happen while a spoiler object exists. After a delete, nothing
         ' here runs.
-        If Exists(o) Then
+        If Exists(spoiler) Then
             Try
 
 
@@ -766,7 +766,7 @@ Public Class extremeSpoilerAdder
                             xAttach = Double.Parse(info(1), CultureInfo.InvariantCulture)
                             yAttach = Double.Parse(info(2), CultureInfo.InvariantCulture)
                             zAttach = Double.Parse(info(3), CultureInfo.InvariantCulture)
-                            o.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
+                            spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                             pinned = True
                         End If
 
@@ -780,29 +780,29 @@ Public Class extremeSpoilerAdder
                         ' The world position is nudged, and then the spoiler is re-attached at
                         ' the updated offset. yAttach and zAttach are what get saved. X is
                         ' passed as 0, and no key changes xAttach.
-                        o.Position += New Vector3(0.0, 0.0, spoiler_zmovements)
+                        spoiler.Position += New Vector3(0.0, 0.0, spoiler_zmovements)
                         zAttach += spoiler_zmovements
-                        o.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                        spoiler.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
                     End If
 
                     ' Holding up and down together cancels out, because the same step is added
                     ' and then subtracted in one pass.
                     If Game.isKeyPressed(SpoilerMoveDownKey) Then
-                        o.Position += New Vector3(0.0, 0.0, -spoiler_zmovements)
+                        spoiler.Position += New Vector3(0.0, 0.0, -spoiler_zmovements)
                         zAttach -= spoiler_zmovements
-                        o.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                        spoiler.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
                     End If
 
                     If Game.isKeyPressed(SpoilerMoveForwardKey) Then
-                        o.Position += New Vector3(0.0, spoiler_ymovements, 0.0)
+                        spoiler.Position += New Vector3(0.0, spoiler_ymovements, 0.0)
                         yAttach += spoiler_ymovements
-                        o.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                        spoiler.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
                     End If
 
                     If Game.isKeyPressed(SpoilerMoveBackKey) Then
-                        o.Position += New Vector3(0.0, -spoiler_ymovements, 0.0)
+                        spoiler.Position += New Vector3(0.0, -spoiler_ymovements, 0.0)
                         yAttach -= spoiler_ymovements
-                        o.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                        spoiler.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
                     End If
                 End If
             Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
