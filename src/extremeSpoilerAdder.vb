@@ -61,14 +61,14 @@ Public Class extremeSpoilerAdder
             Settings.SetValue("Version", "Solnevia spoiler tunning V1.0", "1.0")
         End If
 
-        Dim SaveSatingsKeyStr As Single = Settings.GetValueFloat("spoiler_zmovements", "spoiler adder V1.0", -1.0F)
-        If SaveSatingsKeyStr = -1.0F Then
+        Dim spoiler_zmovementsVal As Single = Settings.GetValueFloat("spoiler_zmovements", "spoiler adder V1.0", -1.0F)
+        If spoiler_zmovementsVal = -1.0F Then
             ' Default vertical step per tick while the up or down key is held.
             Settings.SetValue("spoiler_zmovements", "spoiler adder V1.0", "0.001")
         End If
 
-        Dim spoiler_ymovementsValStr As Single = Settings.GetValueFloat("spoiler_ymovements", "spoiler adder V1.0", -1.0F)
-        If spoiler_ymovementsValStr = -1.0F Then
+        Dim spoiler_ymovementsVal As Single = Settings.GetValueFloat("spoiler_ymovements", "spoiler adder V1.0", -1.0F)
+        If spoiler_ymovementsVal = -1.0F Then
             ' Default forward/back step per tick while the forward or back key is held.
             Settings.SetValue("spoiler_ymovements", "spoiler adder V1.0", "0.001")
         End If
