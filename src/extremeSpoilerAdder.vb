@@ -300,7 +300,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
 
 
@@ -320,7 +320,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -339,7 +339,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -357,7 +357,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -375,7 +375,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -393,7 +393,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -411,7 +411,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -429,7 +429,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -447,7 +447,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -466,7 +466,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -502,7 +502,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -521,7 +521,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -539,7 +539,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -557,7 +557,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -575,7 +575,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -594,7 +594,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -612,7 +612,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -630,7 +630,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -648,7 +648,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -667,7 +667,7 @@ Public Class extremeSpoilerAdder
                 xAttach = 0.0
                 yAttach = 0.0
                 zAttach = 0.0
-                spoiler.AttachToVehicle(veh, New Vector3(xAttach.ToString, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                spoiler.AttachToVehicle(veh, New Vector3(xAttach, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                 spoiler.NoLongerNeeded()
             End If
 
@@ -753,8 +753,7 @@ Public Class extremeSpoilerAdder
                 ' back. If the file can't be read, the error is shown on screen.
                 Dim pinned As Boolean = False
                 For Each line As String In If(File.Exists(posFile), File.ReadAllLines(posFile), New String() {})
-                    Dim myInfo = line
-                    Dim info() = myInfo.Split(",")
+                    Dim info() = line.Split(",")
 
                     If info(0) = Player.Character.CurrentVehicle.Name.ToString Then
                         If Player.Character.CurrentVehicle.Name.ToString = info(0) Then
@@ -782,7 +781,7 @@ Public Class extremeSpoilerAdder
                         ' passed as 0, and no key changes xAttach.
                         spoiler.Position += New Vector3(0.0, 0.0, spoiler_zmovements)
                         zAttach += spoiler_zmovements
-                        spoiler.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                        spoiler.AttachToVehicle(veh, New Vector3(0.0, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                     End If
 
                     ' Holding up and down together cancels out, because the same step is added
@@ -790,19 +789,19 @@ Public Class extremeSpoilerAdder
                     If Game.isKeyPressed(SpoilerMoveDownKey) Then
                         spoiler.Position += New Vector3(0.0, 0.0, -spoiler_zmovements)
                         zAttach -= spoiler_zmovements
-                        spoiler.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                        spoiler.AttachToVehicle(veh, New Vector3(0.0, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                     End If
 
                     If Game.isKeyPressed(SpoilerMoveForwardKey) Then
                         spoiler.Position += New Vector3(0.0, spoiler_ymovements, 0.0)
                         yAttach += spoiler_ymovements
-                        spoiler.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                        spoiler.AttachToVehicle(veh, New Vector3(0.0, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                     End If
 
                     If Game.isKeyPressed(SpoilerMoveBackKey) Then
                         spoiler.Position += New Vector3(0.0, -spoiler_ymovements, 0.0)
                         yAttach -= spoiler_ymovements
-                        spoiler.AttachToVehicle(veh, New Vector3(0.0, yAttach.ToString, zAttach.ToString), New Vector3(0.0, 0.0, 0.0))
+                        spoiler.AttachToVehicle(veh, New Vector3(0.0, yAttach, zAttach), New Vector3(0.0, 0.0, 0.0))
                     End If
                 End If
             Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
